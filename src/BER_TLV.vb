@@ -277,7 +277,8 @@ Public Class BER_TLV
                        iLen = GeneralConvert.Bytes2Int(baData)
                        ' The shift drops the right-hand padding. For example, 01 2C reads as
                        ' 012C0000, and shifting right by (4 - 2) * 8 = 16 bits gives 300.
-                       iLen = iLen >> ((4 - iLenLen) * 8)
+                       ' The value is taken unsigned, so 80 00 gives 32768 and not a negative length.
+                       iLen = CInt((iLen And &HFFFFFFFFL) >> ((4 - iLenLen) * 8))
 
                        iLenLen = 0
                    Else

@@ -29,6 +29,8 @@ Public Class BER_TLVTests
 		Assert.Equal("AA", oBer.ReadTAG_Hex("DF8101"))
 		Assert.Equal(200, oBer.ReadTAG_Bytes("70").Length)
 		Assert.Equal(300, oBer.ReadTAG_Bytes("8F").Length)
+		' A long-form length whose first byte has its high bit set: 82 80 00 is 32768.
+		Assert.Equal(32768, Parsed("5A828000" & StrDup(65536, "0")).ReadTAG_Bytes("5A").Length)
 
 		Assert.True(oBer.MessagePut(New Byte() {&H9F, &H2, 1, &H42}))
 		Assert.Equal(1, oBer.Count)
