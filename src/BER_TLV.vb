@@ -463,8 +463,12 @@ Public Class BER_TLV
 
        Private Sub ICollection_CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
            For [iS] As Integer = 0 To arrTAG.Length - 1
-               ' Copies the internal tag objects, starting at index in the target array.
-               array(index + [iS]) = arrTAG([iS])
+               ' Copies each tag as a TAG item, as the enumerator gives it, starting at index in
+               ' the target array.
+               Dim oTag As New TAG(Me)
+               oTag.TagBytes = arrTAG([iS]).TAG
+               oTag.Data = arrTAG([iS]).Data
+               array(index + [iS]) = oTag
            Next [iS]
        End Sub
 
