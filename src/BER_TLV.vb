@@ -352,12 +352,9 @@ Public Class BER_TLV
 	Public Function DebugMessage() As String
 		' Создает отладочный лист
 		Dim oTag As GenericTAG
-		Dim obaData As ByteArray
 
 		Try
 			If arrTAG.Length = 0 Then Return ""
-
-			obaData = New ByteArray
 
 			For Each oTag In arrTAG
 				' Writes one line per tag, in the form TAG=DATA in hex, ending with CRLF.
